@@ -1,0 +1,51 @@
+Public Class NASReturn
+    Private opr As Operation
+    Public serial As String
+    Private retval As Integer
+    Public Sub New()
+        serial = "WG302"
+    End Sub
+    Public Sub New(ByRef b() As Byte)
+
+        Dim tmp1(3), tmp2(31), tmp3(3) As Byte
+        Dim enc As New System.Text.ASCIIEncoding
+
+        Array.Copy(b, 0, tmp1, 0, 4)
+        opr = BitConverter.ToInt32(tmp1, 0)
+
+        opr = b(0)
+        Array.Copy(b, 4, tmp2, 0, 32)
+        serial = ByteArrayToString(tmp2)
+
+        Array.Copy(b, 36, tmp3, 0, 4)
+        retval = BitConverter.ToInt32(tmp3, 0)
+
+    End Sub
+    Public Function get_serial() As String
+        Return serial
+    End Function
+    Public Function get_retval() As Integer
+        Return retval
+    End Function
+    Overrides Function ToString() As String
+        Dim s As String = "Invalid Password"
+        Return s
+    End Function
+
+    Private Sub finalize()
+    End Sub
+
+    Private Function ByteArrayToString(ByVal ByteArray As System.Array) As String
+        Dim sReturn As String = ""
+        Dim b As Byte
+
+        For i As Integer = 0 To ByteArray.Length - 1
+            b = CByte(ByteArray(i))
+            If (b.ToString() <> 0) Then
+                sReturn &= System.Text.Encoding.Default.GetString(ByteArray, i, 1)
+            End If
+        Next
+        Return sReturn
+    End Function
+
+End Class
