@@ -95,7 +95,7 @@ Public Class NASDevice
         Return password
 
     End Function
-    Public Function get_method() As Operation
+    Public Function get_method() As AddrMethod
         Return method
 
     End Function
