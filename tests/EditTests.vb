@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class EditTests
 
     ' Job 3: each setter takes a good value and rejects a bad one with NasException.
