@@ -224,7 +224,7 @@ Public Class NASDevice
                         Throw (New NasException("Invalid Subnet Mask : Enter a valid Subnet Mask in dot-quad notation"))
 
                     End If
-                    If lastval < CDbl(c(j).Value) Then
+                    If lastval < CDbl(c(j).Value) Or (lastval < 255 And CDbl(c(j).Value) <> 0) Then
                         Throw (New NasException("Invalid Subnet Mask : Enter a valid Subnet Mask in dot-quad notation"))
                     End If
 
@@ -272,7 +272,7 @@ Public Class NASDevice
 
                 If e < 4 Then
                     If (CDbl(c(j).Value) > 254) Or (CDbl(c(j).Value) < 1) Then
-                        If z And Not (CDbl(c(j).Value) = 0) Then
+                        If Not (CDbl(c(j).Value) = 0) Then
                             Throw (New NasException("Invalid Gateway : Enter a valid Gateway in dot-quad notation"))
                         End If
                     End If
