@@ -48,10 +48,10 @@ Imports System.Net
         Dim ib_opr(), ib_ip(), ib_netmask(), ib_gateway(), ib_dns(), ib_method(), ib_password(), ib_serial(), ib_hostname(), ib_workgroup() As Byte
 
         ib_opr = BitConverter.GetBytes(CInt(opr))
-        ib_serial = CType(StrToByteArray(serial), Byte())
-        ib_hostname = CType(StrToByteArray(hostname), Byte())
-        ib_workgroup = CType(StrToByteArray(workgroup), Byte())
-        ib_password = CType(StrToByteArray(password), Byte())
+        ib_serial = StrToByteArray(serial)
+        ib_hostname = StrToByteArray(hostname)
+        ib_workgroup = StrToByteArray(workgroup)
+        ib_password = StrToByteArray(password)
         ib_method = BitConverter.GetBytes(CInt(method))
         ib_ip = ip.GetAddressBytes
         ib_netmask = netmask.GetAddressBytes

@@ -73,7 +73,7 @@ Public Class NASDevice
 
     End Function
     Public Function get_ip() As String
-        Return CStr(ip.ToString)
+        Return ip.ToString
 
     End Function
     Public Function get_netmask() As String
@@ -157,8 +157,8 @@ Public Class NASDevice
             Throw (New NasException("Invalid IP Address : Enter IP Addresses in dot-quad notation"))
         End If
 
-        For i = 0 To CInt(m.Groups.Count())
-            If CStr(m.Groups(i).Value) = "" Then
+        For i = 0 To m.Groups.Count
+            If m.Groups(i).Value = "" Then
                 Exit For
             End If
 
@@ -205,7 +205,7 @@ Public Class NASDevice
         i = 0
         lastval = 255
 
-        While CStr(m.Groups(i).Value) <> ""
+        While m.Groups(i).Value <> ""
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
@@ -263,7 +263,7 @@ Public Class NASDevice
 
         z = False
         i = 0
-        While CStr(m.Groups(i).Value) <> ""
+        While m.Groups(i).Value <> ""
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
@@ -318,7 +318,7 @@ Public Class NASDevice
         End If
 
         i = 0
-        While CStr(m.Groups(i).Value) <> ""
+        While m.Groups(i).Value <> ""
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
@@ -364,7 +364,7 @@ Public Class NASDevice
 
         For i As Integer = 0 To ByteArray.Length - 1
             b = CByte(ByteArray(i))
-            If (b.ToString() <> 0) Then
+            If (b <> 0) Then
                 sReturn &= System.Text.Encoding.Default.GetString(ByteArray, i, 1)
             End If
         Next

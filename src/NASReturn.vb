@@ -41,7 +41,7 @@ Public Class NASReturn
 
         For i As Integer = 0 To ByteArray.Length - 1
             b = CByte(ByteArray(i))
-            If (b.ToString() <> 0) Then
+            If (b <> 0) Then
                 sReturn &= System.Text.Encoding.Default.GetString(ByteArray, i, 1)
             End If
         Next
