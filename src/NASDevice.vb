@@ -25,7 +25,6 @@ Public Class NASDevice
     Public Sub New(ByRef b() As Byte)
 
         Dim tmp1(3), tmp2(31), tmp3(63), tmp4(47), tmp5(3) As Byte
-        Dim enc As New System.Text.ASCIIEncoding
 
         Array.Copy(b, 0, tmp1, 0, 4)
         opr = CType(BitConverter.ToInt32(tmp1, 0), Operation)
@@ -149,7 +148,7 @@ Public Class NASDevice
         Dim m As System.Text.RegularExpressions.Match
         Dim i, j As Integer
         Dim c As System.Text.RegularExpressions.CaptureCollection
-        Dim s, e As Integer
+        Dim e As Integer
 
         m = r.Match(val)
 
@@ -165,7 +164,6 @@ Public Class NASDevice
             c = m.Groups(i).Captures
 
             For j = 0 To c.Count - 1
-                s = c(j).Index
                 e = c(j).Length
 
 
@@ -194,7 +192,7 @@ Public Class NASDevice
         Dim m As System.Text.RegularExpressions.Match
         Dim i, j As Integer
         Dim c As System.Text.RegularExpressions.CaptureCollection
-        Dim s, e As Integer
+        Dim e As Integer
 
         m = r.Match(val)
 
@@ -209,7 +207,6 @@ Public Class NASDevice
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
-                s = c(j).Index
                 e = c(j).Length
 
                 If e < 4 Then
@@ -251,7 +248,7 @@ Public Class NASDevice
 
         Dim i, j As Integer
         Dim c As System.Text.RegularExpressions.CaptureCollection
-        Dim s, e As Integer
+        Dim e As Integer
         Dim z As Boolean
 
 
@@ -267,7 +264,6 @@ Public Class NASDevice
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
-                s = c(j).Index
                 e = c(j).Length
 
                 If e < 4 Then
@@ -310,7 +306,7 @@ Public Class NASDevice
         Dim m As System.Text.RegularExpressions.Match
         Dim i, j As Integer
         Dim c As System.Text.RegularExpressions.CaptureCollection
-        Dim s, e As Integer
+        Dim e As Integer
 
         m = r.Match(val)
         If Not (m.Success) Then
@@ -322,7 +318,6 @@ Public Class NASDevice
 
             c = m.Groups(i).Captures
             For j = 0 To c.Count - 1
-                s = c(j).Index
                 e = c(j).Length
 
                 If e < 4 Then

@@ -8,7 +8,6 @@ Public Class NASReturn
     Public Sub New(ByRef b() As Byte)
 
         Dim tmp1(3), tmp2(31), tmp3(3) As Byte
-        Dim enc As New System.Text.ASCIIEncoding
 
         Array.Copy(b, 0, tmp1, 0, 4)
         opr = BitConverter.ToInt32(tmp1, 0)
