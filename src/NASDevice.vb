@@ -24,23 +24,23 @@ Public Class NASDevice
     End Sub
     Public Sub New(ByRef b() As Byte)
 
-        Dim tmp1(3), tmp2(31), tmp3(63), tmp4(47), tmp5(3) As Byte
+        Dim oprBytes(3), serialBytes(31), hostnameBytes(63), workgroupBytes(47), methodBytes(3) As Byte
 
-        Array.Copy(b, 0, tmp1, 0, 4)
-        opr = CType(BitConverter.ToInt32(tmp1, 0), Operation)
+        Array.Copy(b, 0, oprBytes, 0, 4)
+        opr = CType(BitConverter.ToInt32(oprBytes, 0), Operation)
 
         opr = CType(b(0), Operation)
-        Array.Copy(b, 4, tmp2, 0, 32)
-        serial = ByteArrayToString(tmp2)
+        Array.Copy(b, 4, serialBytes, 0, 32)
+        serial = ByteArrayToString(serialBytes)
 
-        Array.Copy(b, 36, tmp3, 0, 64)
-        hostname = ByteArrayToString(tmp3)
+        Array.Copy(b, 36, hostnameBytes, 0, 64)
+        hostname = ByteArrayToString(hostnameBytes)
 
-        Array.Copy(b, 100, tmp4, 0, 48)
-        workgroup = ByteArrayToString(tmp4)
+        Array.Copy(b, 100, workgroupBytes, 0, 48)
+        workgroup = ByteArrayToString(workgroupBytes)
 
-        Array.Copy(b, 148, tmp5, 0, 4)
-        method = CType(BitConverter.ToInt32(tmp5, 0), AddrMethod)
+        Array.Copy(b, 148, methodBytes, 0, 4)
+        method = CType(BitConverter.ToInt32(methodBytes, 0), AddrMethod)
 
         hwaddr = New Byte(5) {}
         Array.Copy(b, 152, hwaddr, 0, 6)
@@ -249,7 +249,7 @@ Public Class NASDevice
         Dim i, j As Integer
         Dim c As System.Text.RegularExpressions.CaptureCollection
         Dim e As Integer
-        Dim z As Boolean
+        Dim leadingZero As Boolean
 
 
         m = r.Match(val)
@@ -258,7 +258,7 @@ Public Class NASDevice
             Throw (New NasException("Invalid Gateway : Enter Gateway in dot-quad notation"))
         End If
 
-        z = False
+        leadingZero = False
         i = 0
         While m.Groups(i).Value <> ""
 
@@ -273,16 +273,16 @@ Public Class NASDevice
                         End If
                     End If
 
-                    If z And Not (CDbl(c(j).Value) = 0) Then
+                    If leadingZero And Not (CDbl(c(j).Value) = 0) Then
                         Throw (New NasException("Invalid Gateway : Enter a valid Gateway in dot-quad notation"))
                     End If
 
                     If Not CDbl(c(j).Value) = 0 Then
-                        z = False
+                        leadingZero = False
                     End If
 
                     If i = 1 And CDbl(c(j).Value) = 0 Then
-                        z = True
+                        leadingZero = True
                     End If
 
                 End If

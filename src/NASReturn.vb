@@ -7,17 +7,17 @@ Public Class NASReturn
     End Sub
     Public Sub New(ByRef b() As Byte)
 
-        Dim tmp1(3), tmp2(31), tmp3(3) As Byte
+        Dim oprBytes(3), serialBytes(31), retvalBytes(3) As Byte
 
-        Array.Copy(b, 0, tmp1, 0, 4)
-        opr = BitConverter.ToInt32(tmp1, 0)
+        Array.Copy(b, 0, oprBytes, 0, 4)
+        opr = BitConverter.ToInt32(oprBytes, 0)
 
         opr = b(0)
-        Array.Copy(b, 4, tmp2, 0, 32)
-        serial = ByteArrayToString(tmp2)
+        Array.Copy(b, 4, serialBytes, 0, 32)
+        serial = ByteArrayToString(serialBytes)
 
-        Array.Copy(b, 36, tmp3, 0, 4)
-        retval = BitConverter.ToInt32(tmp3, 0)
+        Array.Copy(b, 36, retvalBytes, 0, 4)
+        retval = BitConverter.ToInt32(retvalBytes, 0)
 
     End Sub
     Public Function get_serial() As String
