@@ -1,4 +1,4 @@
-' Jobs 1, 2 and 4 through NASClient, against the stand-in with its shipped devices on a free loopback port.
+' Discovering, reading and applying through NASClient, against the stand-in with its shipped devices on a free loopback port.
 Public Class DeviceTests
 
     Private ReadOnly client As New NASClient()

@@ -1,6 +1,6 @@
 Public Class EditTests
 
-    ' Job 3: each setter takes a good value and rejects a bad one with NasException.
+    ' Each setter takes a good value and rejects a bad one with NasException.
     <Fact>
     Public Sub EditSettings_ChecksEachValue()
         Dim dev As New NASDevice()
